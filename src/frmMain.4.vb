@@ -29,7 +29,6 @@ Partial Public Class frmMain
 
 #Region "Register Read and Write"
 
-    Dim lastcolor As Boolean
     ''' <summary>
     ''' Boxes are painted one color until index RegistersCount, then the color flips. Each full pass
     ''' therefore shows in the other color, so refreshed boxes can be told from old ones.
@@ -389,7 +388,7 @@ Partial Public Class frmMain
         addr(1) = AscW("w")
         addr(2) = AscW("1")
         addr(3) = 184
-        addr(4) = Day(Today)  'Write register
+        addr(4) = DateAndTime.Day(Today)  'Write register
         addr(5) = 0
         addr(6) = 0
         addr(7) = 10
