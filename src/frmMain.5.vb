@@ -990,7 +990,7 @@ Partial Public Class frmMain
 
         DisableBtns()
 
-        scroll = scrlBRT2.Value ' get value of brightness level scrollbar
+        scroll = eventArgs.NewValue ' get value of brightness level scrollbar
         AccessingSerialPort = True
         ' scrlBRT2 drives register 15 and scrlBRT1 drives register 14.
         WriteRegister(15, scroll)
@@ -1024,7 +1024,7 @@ Partial Public Class frmMain
 
         DisableBtns()
 
-        scroll = scrlBRT1.Value ' get value of brightness level scrollbar
+        scroll = eventArgs.NewValue ' get value of brightness level scrollbar
         AccessingSerialPort = True
         ' Register 14 follows the same write, pause and read-back sequence as register 15.
         WriteRegister(14, scroll)
