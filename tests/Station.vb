@@ -85,9 +85,16 @@ Public Class Station
         Return CType(GetType(frmMain).GetProperty(name, Members).GetValue(Form), T)
     End Function
 
-    ''' <summary>Clicks a button of the form as a user does; a disabled button does nothing.</summary>
+    ''' <summary>
+    ''' Clicks a button of the form as a user does, on its tab; a disabled button does nothing.
+    ''' </summary>
     Public Sub Click(ByVal button As String, Optional ByVal seconds As Integer = 60)
-        Ui(Sub() Field(Of Button)(button).PerformClick(), seconds)
+        Ui(Sub()
+               Dim target As Button = Field(Of Button)(button)
+               Dim page As TabPage = TryCast(target.Parent, TabPage)
+               If page IsNot Nothing Then CType(page.Parent, TabControl).SelectedTab = page
+               target.PerformClick()
+           End Sub, seconds)
     End Sub
 
     ''' <summary>The text boxes of register i (0 to 118).</summary>
