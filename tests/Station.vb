@@ -90,11 +90,14 @@ Public Class Station
     ''' </summary>
     Public Sub Click(ByVal button As String, Optional ByVal seconds As Integer = 60)
         Ui(Sub()
-               Dim target As Button = Field(Of Button)(button)
-               Dim page As TabPage = TryCast(target.Parent, TabPage)
-               If page IsNot Nothing Then CType(page.Parent, TabControl).SelectedTab = page
-               target.PerformClick()
-           End Sub, seconds)
+               ' The tab is chosen and painted before the click, as a user sees it first.
+               Dim page As TabPage = TryCast(Field(Of Button)(button).Parent, TabPage)
+               If page IsNot Nothing AndAlso CType(page.Parent, TabControl).SelectedTab IsNot page Then
+                   CType(page.Parent, TabControl).SelectedTab = page
+                   Application.DoEvents()
+               End If
+           End Sub)
+        Ui(Sub() Field(Of Button)(button).PerformClick(), seconds)
     End Sub
 
     ''' <summary>The text boxes of register i (0 to 118).</summary>
@@ -167,19 +170,22 @@ Public Class Station
             End Try
             For Each window As Form In shown
                 If window Is Form OrElse answered.Contains(window) OrElse Not window.Visible OrElse Not window.IsHandleCreated Then Continue For
-                answered.Add(window)
                 If window.GetType().Name = "MessageBoxForm" Then
+                    Dim choice As String = Answer
+                    ' Answered once its buttons are there; until then it is looked at again.
+                    If Not CBool(window.Invoke(New Func(Of Boolean)(Function()
+                                                                         Dim buttons As List(Of Button) = window.Controls.OfType(Of Button)().Where(Function(b) b.Visible).ToList()
+                                                                         If buttons.Count = 0 Then Return False
+                                                                         Dim pick As Button = If(buttons.FirstOrDefault(Function(b) b.Text.Replace("&", "") = choice), buttons.First())
+                                                                         pick.PerformClick()
+                                                                         Return True
+                                                                     End Function))) Then Continue For
                     SyncLock Messages
                         Messages.Add(CStr(window.GetType().GetField("msgbox_text", Members).GetValue(window)))
                     End SyncLock
-                    Dim choice As String = Answer
-                    window.BeginInvoke(New MethodInvoker(Sub()
-                                                             Dim buttons As List(Of Button) = window.Controls.OfType(Of Button)().ToList()
-                                                             Dim pick As Button = buttons.FirstOrDefault(Function(b) b.Text.Replace("&", "") = choice)
-                                                             If pick Is Nothing Then pick = buttons.First()
-                                                             pick.PerformClick()
-                                                         End Sub))
+                    answered.Add(window)
                 ElseIf FileToOpen IsNot Nothing Then
+                    answered.Add(window)
                     ' The Open dialog: the file name typed, then Open.
                     Dim dialog As OpenFileDialog = Field(Of OpenFileDialog)("OpenFileDialog1")
                     Dim name As String = FileToOpen
