@@ -160,6 +160,7 @@ Public Class Station
 
     Private Sub Watch()
         Dim answered As New HashSet(Of Form)
+        Dim firstSeen As New Dictionary(Of Form, Stopwatch)
         While Watching
             Thread.Sleep(50)
             Dim shown() As Form
@@ -168,6 +169,8 @@ Public Class Station
             Catch ex As InvalidOperationException
                 Continue While
             End Try
+            ' A dialog that closed may be shown again, as the Open dialog is.
+            answered.RemoveWhere(Function(window) Not window.Visible)
             For Each window As Form In shown
                 If window Is Form OrElse answered.Contains(window) OrElse Not window.Visible OrElse Not window.IsHandleCreated Then Continue For
                 If window.GetType().Name = "MessageBoxForm" Then
@@ -185,14 +188,20 @@ Public Class Station
                     End SyncLock
                     answered.Add(window)
                 ElseIf FileToOpen IsNot Nothing Then
-                    answered.Add(window)
-                    ' The Open dialog: the file name typed, then Open.
+                    ' The Open dialog: the file name typed, then Open, once the dialog has filled its
+                    ' file list (a second after it shows, as a user reads it first).
+                    If Not firstSeen.ContainsKey(window) Then firstSeen(window) = Stopwatch.StartNew()
+                    If firstSeen(window).ElapsedMilliseconds < 1000 Then Continue For
+                    firstSeen.Remove(window)
                     Dim dialog As OpenFileDialog = Field(Of OpenFileDialog)("OpenFileDialog1")
                     Dim name As String = FileToOpen
-                    window.BeginInvoke(New MethodInvoker(Sub()
-                                                             CType(GetType(FileDialog).GetField("fileNameComboBox", Members).GetValue(dialog), ComboBox).Text = name
-                                                             CType(GetType(FileDialog).GetField("openSaveButton", Members).GetValue(dialog), Button).PerformClick()
-                                                         End Sub))
+                    If CBool(window.Invoke(New Func(Of Boolean)(Function()
+                                                                     Dim open As Button = CType(GetType(FileDialog).GetField("openSaveButton", Members).GetValue(dialog), Button)
+                                                                     If Not open.CanSelect Then Return False
+                                                                     CType(GetType(FileDialog).GetField("fileNameComboBox", Members).GetValue(dialog), ComboBox).Text = name
+                                                                     open.PerformClick()
+                                                                     Return True
+                                                                 End Function))) Then answered.Add(window)
                 End If
             Next
         End While
