@@ -148,7 +148,6 @@ Partial Public Class frmMain
             DefaultsFileName = Application.StartupPath & "\" & DUT & ".txt"
 
             TextStr = ""
-            TextStr = txtSoftMesg.Text
             ' Writes RegistersCount + 1 values, one per CRLF line, to "<DUT>.txt" beside the
             ' executable.
             For Index = 0 To RegistersCount

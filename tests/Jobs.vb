@@ -117,6 +117,8 @@ Partial Public Class Jobs
         S.ChoosePort()
         File.Delete(DefaultsFile)
         SetBoxes(New Dictionary(Of Integer, String) From {{5, "5A"}, {&H70, "3C"}})
+        ' What Mesg holds after other jobs stays out of the file.
+        S.Ui(Sub() S.Field(Of TextBox)("txtSoftMesg").Text = "Temperature Sensor Calibration Complete." & vbCrLf)
         S.Answer = "No"
         S.Click("btnWriteFile")
         Assert.False(File.Exists(DefaultsFile))
@@ -127,7 +129,7 @@ Partial Public Class Jobs
             S.Answer = "OK"
         End Try
         Assert.Equal(2, S.TakeMessages().Count)
-        Assert.Equal(Texts("txtBoxArray"), File.ReadAllLines(DefaultsFile).Take(119).ToArray())
+        Assert.Equal(Texts("txtBoxArray"), File.ReadAllLines(DefaultsFile))
         SetBoxes(New Dictionary(Of Integer, String) From {{5, "00"}, {&H70, "00"}})
         S.Click("btnOpenFile")
         Dim boxes() As String = Texts("txtBoxArray")
