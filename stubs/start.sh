@@ -20,8 +20,10 @@ for _ in $(seq 50); do [ -e "$board_tty" ] && [ -e /dev/ttyUSB0 ] && break; slee
 mono "$stubs/Board/bin/Debug/net48/Board.exe" "$board_tty" "${BOARD_TEMPERATURE:-25}" &
 board_pid=$!
 
-cd "$app" && LD_PRELOAD="$stubs/bin/ptyshim.so" MONO_PATH="$app" MONO_IOMAP=all \
-  mono "$stubs/Host/bin/Debug/net48/Host.exe" "$app/NEW2KRGBSW.exe"
+# The host runs from the program's folder, so that Application.StartupPath, where the program
+# keeps its defaults files, is the program's.
+cp "$stubs/Host/bin/Debug/net48/Host.exe" "$app/"
+cd "$app" && LD_PRELOAD="$stubs/bin/ptyshim.so" MONO_PATH="$app" MONO_IOMAP=all mono "$app/Host.exe" "$app/NEW2KRGBSW.exe"
 status=$?
 kill "$board_pid" "$socat_pid" 2> /dev/null
 wait "$board_pid" "$socat_pid" 2> /dev/null
