@@ -36,7 +36,7 @@ Partial Public Class Jobs
         Assert.Equal({"E8", "03", "FF", "03"}, S.Ui(Function() {S.Box(&H30).Text, S.Box(&H31).Text, S.Box(&H3E).Text, S.Box(&H3F).Text}))
         S.Click("btnWriteGreenGamma")
         S.Click("btnWriteBlueGamma")
-        For Each column As String In {"RedGammaArray", "txtBoxGammaArray", "BlueGammaArray"}
+        For Each column As String In GammaColumns
             SetColumn(column, Enumerable.Repeat("0", 8).ToArray())
         Next
         S.Click("btnGammaRead")
@@ -74,13 +74,11 @@ Partial Public Class Jobs
     <Fact>
     Public Sub Job19_DefaultsPutsTheLutDefaultsBackInAllThreeColumns()
         S.ChoosePort()
-        For Each column As String In {"RedGammaArray", "txtBoxGammaArray", "BlueGammaArray"}
+        For Each column As String In GammaColumns
             SetColumn(column, Enumerable.Repeat("7", 8).ToArray())
         Next
         S.Click("LoadDefaultGamma")
-        For Each column As String In {"RedGammaArray", "txtBoxGammaArray", "BlueGammaArray"}
-            Assert.Equal(LUT, Texts(column))
-        Next
+        AssertGammaDefaults()
     End Sub
 
     <Fact>

@@ -10,6 +10,7 @@ Partial Public Class Jobs
 
     Private Const DeviceIssue As String = "Serial communication or device Issue, Confirm a good device is plugged in, then Check cables"
     Private Shared ReadOnly LUT() As String = {"460", "500", "560", "640", "740", "820", "930", "1023"}
+    Private Shared ReadOnly GammaColumns() As String = {"RedGammaArray", "txtBoxGammaArray", "BlueGammaArray"}
     Private ReadOnly S As Station
 
     Public Sub New(ByVal station As Station)
@@ -19,6 +20,12 @@ Partial Public Class Jobs
     Private Function Texts(ByVal boxes As String) As String()
         Return S.Ui(Function() S.Field(Of Control())(boxes).Select(Function(c) c.Text).ToArray())
     End Function
+
+    Private Sub AssertGammaDefaults()
+        For Each column As String In GammaColumns
+            Assert.Equal(LUT, Texts(column))
+        Next
+    End Sub
 
     Private Sub SetBoxes(ByVal values As Dictionary(Of Integer, String))
         S.Ui(Sub()
@@ -37,9 +44,7 @@ Partial Public Class Jobs
         Assert.Equal(119, boxes.Length)
         Assert.Equal({"00", "03", "90", "64", "52", "44"}, {boxes(0), boxes(1), boxes(&HE), boxes(&HF), boxes(&H12), boxes(&H61)})
         Assert.Equal({"00h: STATUS", "0Eh: IDRF", "0Fh: DIMCTL", "12h: TEMPOUT", "76h: NSAMP3"}, {names(0), names(&HE), names(&HF), names(&H12), names(&H76)})
-        For Each column As String In {"RedGammaArray", "txtBoxGammaArray", "BlueGammaArray"}
-            Assert.Equal(LUT, Texts(column))
-        Next
+        AssertGammaDefaults()
     End Sub
 
     <Fact>
