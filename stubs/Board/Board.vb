@@ -70,10 +70,10 @@ Module Board
 
     ''' <summary>
     ''' Writes the whole reply at once, no sooner than a 9600-baud line would have carried the
-    ''' 9-byte frame and the reply (about 1 ms a byte).
+    ''' 9-byte frame and the reply (about 1 ms a byte), and the board had a few ms to act on it.
     ''' </summary>
     Private Sub Reply(ByVal bytes() As Byte)
-        Dim wait As Long = 16 - FrameStart.ElapsedMilliseconds
+        Dim wait As Long = 20 - FrameStart.ElapsedMilliseconds
         If wait > 0 Then Thread.Sleep(CInt(wait))
         LineOut.Write(bytes, 0, bytes.Length)
         LineOut.Flush()
