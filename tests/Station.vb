@@ -32,6 +32,7 @@ Public Class Station
     Private Watching As Boolean = True
 
     Public Sub New()
+        RemoveLinks()
         Socat = Process.Start(New ProcessStartInfo("socat", "pty,link=" & Port & ",rawer pty,link=" & BoardTty & ",rawer") With {.UseShellExecute = False})
         WaitFor(Function() File.Exists(Port) AndAlso File.Exists(BoardTty), 10)
         StartBoard()
@@ -211,6 +212,13 @@ Public Class Station
         Watching = False
         StopBoard()
         If Not Socat.HasExited Then Socat.Kill()
+        RemoveLinks()
+    End Sub
+
+    ''' <summary>The pseudo-terminal links, which a killed socat leaves behind.</summary>
+    Private Shared Sub RemoveLinks()
+        File.Delete(Port)
+        File.Delete(BoardTty)
     End Sub
 
 End Class
