@@ -14,6 +14,7 @@ for project in "$top/src" "$stubs/Host" "$stubs/Board"; do
 done
 mkdir -p "$stubs/bin" && gcc -shared -fPIC -O2 -o "$stubs/bin/ptyshim.so" "$stubs/ptyshim.c" -ldl || exit 1
 
+[ -L /dev/ttyUSB0 ] && rm -f /dev/ttyUSB0   # a link left by a socat that was killed
 socat pty,link=/dev/ttyUSB0,rawer pty,link="$board_tty",rawer &
 socat_pid=$!
 for _ in $(seq 50); do [ -e "$board_tty" ] && [ -e /dev/ttyUSB0 ] && break; sleep 0.1; done
