@@ -90,11 +90,11 @@ Partial Public Class frmMain
         addr(7) = 10
         addr(8) = 13
 
+        RxString = ""
         SerialPort1.Write(addr, 0, 9)
         Threading.Thread.Sleep(1)
 
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
 
         ' This wait has no timeout. It ends only when RxString holds the text "0A 0D", which is
@@ -120,11 +120,11 @@ Partial Public Class frmMain
             addr(7) = 10
             addr(8) = 13
 
+            RxString = ""
             SerialPort1.Write(addr, 0, 9)
             Threading.Thread.Sleep(1)
 
             Application.DoEvents()
-            RxString = ""
             _100msCounter = 0
 
             While RxString.Contains("0A 0D") = False
@@ -146,11 +146,11 @@ Partial Public Class frmMain
             addr(7) = 10
             addr(8) = 13
 
+            RxString = ""
             SerialPort1.Write(addr, 0, 9)
             Threading.Thread.Sleep(1)
 
             Application.DoEvents()
-            RxString = ""
             _100msCounter = 0
 
             While RxString.Contains("0A 0D") = False
@@ -172,11 +172,11 @@ Partial Public Class frmMain
             addr(7) = 10
             addr(8) = 13
 
+            RxString = ""
             SerialPort1.Write(addr, 0, 9)
             Threading.Thread.Sleep(1)
 
             Application.DoEvents()
-            RxString = ""
             _100msCounter = 0
 
             While RxString.Contains("0A 0D") = False
@@ -199,11 +199,11 @@ Partial Public Class frmMain
             addr(7) = 10
             addr(8) = 13
 
+            RxString = ""
             SerialPort1.Write(addr, 0, 9)
             Threading.Thread.Sleep(1)
 
             Application.DoEvents()
-            RxString = ""
             _100msCounter = 0
 
             While RxString.Contains("0A 0D") = False
@@ -229,11 +229,11 @@ Partial Public Class frmMain
             addr(7) = 10
             addr(8) = 13
 
+            RxString = ""
             SerialPort1.Write(addr, 0, 9)
             Threading.Thread.Sleep(1)
 
             Application.DoEvents()
-            RxString = ""
             _100msCounter = 0
 
             While RxString.Contains("0A 0D") = False
@@ -249,11 +249,11 @@ Partial Public Class frmMain
             addr(7) = 10
             addr(8) = 13
 
+            RxString = ""
             SerialPort1.Write(addr, 0, 9)
             Threading.Thread.Sleep(1)
 
             Application.DoEvents()
-            RxString = ""
             _100msCounter = 0
 
             While RxString.Contains("0A 0D") = False
@@ -278,11 +278,11 @@ Partial Public Class frmMain
             addr(7) = 10
             addr(8) = 13
 
+            RxString = ""
             SerialPort1.Write(addr, 0, 9)
             Threading.Thread.Sleep(1)
 
             Application.DoEvents()
-            RxString = ""
             _100msCounter = 0
 
             While RxString.Contains("0A 0D") = False
@@ -298,11 +298,11 @@ Partial Public Class frmMain
             addr(7) = 10
             addr(8) = 13
 
+            RxString = ""
             SerialPort1.Write(addr, 0, 9)
             Threading.Thread.Sleep(1)
 
             Application.DoEvents()
-            RxString = ""
             _100msCounter = 0
 
             While RxString.Contains("0A 0D") = False
@@ -327,11 +327,11 @@ Partial Public Class frmMain
             addr(7) = 10
             addr(8) = 13
 
+            RxString = ""
             SerialPort1.Write(addr, 0, 9)
             Threading.Thread.Sleep(1)
 
             Application.DoEvents()
-            RxString = ""
             _100msCounter = 0
 
             While RxString.Contains("0A 0D") = False
@@ -347,11 +347,11 @@ Partial Public Class frmMain
             addr(7) = 10
             addr(8) = 13
 
+            RxString = ""
             SerialPort1.Write(addr, 0, 9)
             Threading.Thread.Sleep(1)
 
             Application.DoEvents()
-            RxString = ""
             _100msCounter = 0
 
             While RxString.Contains("0A 0D") = False
@@ -373,11 +373,11 @@ Partial Public Class frmMain
         addr(7) = 10
         addr(8) = 13
 
+        RxString = ""
         SerialPort1.Write(addr, 0, 9)
         Threading.Thread.Sleep(1)
 
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
 
 
@@ -394,11 +394,11 @@ Partial Public Class frmMain
         addr(7) = 10
         addr(8) = 13
 
+        RxString = ""
         SerialPort1.Write(addr, 0, 9)
         Threading.Thread.Sleep(1)
 
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
 
         While RxString.Contains("0A 0D") = False
@@ -416,11 +416,11 @@ Partial Public Class frmMain
         addr(7) = 10
         addr(8) = 13
 
+        RxString = ""
         SerialPort1.Write(addr, 0, 9)
         Threading.Thread.Sleep(1)
 
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
 
         While RxString.Contains("0A 0D") = False
@@ -436,11 +436,11 @@ Partial Public Class frmMain
         addr(7) = 10
         addr(8) = 13
 
+        RxString = ""
         SerialPort1.Write(addr, 0, 9)
         Threading.Thread.Sleep(1)
 
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
 
         While RxString.Contains("0A 0D") = False
@@ -459,11 +459,11 @@ Partial Public Class frmMain
         addr(7) = 10
         addr(8) = 13
 
+        RxString = ""
         SerialPort1.Write(addr, 0, 9)
         Threading.Thread.Sleep(1)
 
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
 
         While RxString.Contains("0A 0D") = False
@@ -664,10 +664,10 @@ Partial Public Class frmMain
         addr(8) = 13
 
 
+        RxString = ""
         SerialPort1.Write(addr, 0, 9)
         Application.DoEvents()
 
-        RxString = ""
 
         _100msCounter = 0
         While RxString.Contains("0A 0D") = False
@@ -718,10 +718,10 @@ Partial Public Class frmMain
         addr(8) = 13
 
 
+        RxString = ""
         SerialPort1.Write(addr, 0, 9)
         Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
 
         ' This wait has no timeout, so it returns only when a terminator arrives.
@@ -771,10 +771,10 @@ Partial Public Class frmMain
         addr(8) = 13
 
 
+        RxString = ""
         SerialPort1.Write(addr, 0, 9)
         Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
         While RxString.Contains("0A 0D") = False
             Application.DoEvents()
@@ -826,10 +826,10 @@ Partial Public Class frmMain
         addr(7) = 10
         addr(8) = 13
 
+        RxString = ""
         SerialPort1.Write(addr, 0, 9)
         Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
 
         While RxString.Contains("0A 0D") = False
@@ -894,10 +894,10 @@ Partial Public Class frmMain
         addr(7) = 10
         addr(8) = 13
 
+        RxString = ""
         SerialPort1.Write(addr, 0, 9)
         Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
         While RxString.Contains("0A 0D") = False
             Application.DoEvents()
@@ -950,10 +950,10 @@ Partial Public Class frmMain
         addr(8) = 13
 
 
+        RxString = ""
         SerialPort1.Write(addr, 0, 9)
         Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
         While RxString.Contains("0A 0D") = False
             Application.DoEvents()
@@ -1001,10 +1001,10 @@ Partial Public Class frmMain
         addr(8) = 13
 
 
+        RxString = ""
         SerialPort1.Write(addr, 0, 9)
         Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
         ' This wait has no timeout. RegAddr is not range-checked, so a value above 255 throws when
         ' it is placed in the frame byte.
@@ -1056,10 +1056,10 @@ Partial Public Class frmMain
         Threading.Thread.Sleep(1)
 
         addr(0) = AscW("r")
+        RxString = ""
         SerialPort1.Write(addr, 0, 1)
         Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
 
         While RxString.Contains("0A 0D") = False
@@ -1103,10 +1103,10 @@ Partial Public Class frmMain
         addr(8) = 13
 
 
+        RxString = ""
         SerialPort1.Write(addr, 0, 9)
         Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
         While RxString.Contains("0A 0D") = False
             Application.DoEvents()
@@ -1164,11 +1164,11 @@ Partial Public Class frmMain
             addr(7) = 10
             addr(8) = 13
 
+            RxString = ""
             SerialPort1.Write(addr, 0, 9)
             Application.DoEvents()
 
 
-            RxString = ""
 
             _100msCounter = 0
 
@@ -1224,10 +1224,10 @@ Partial Public Class frmMain
         addr(7) = 10
         addr(8) = 13
 
+        RxString = ""
         SerialPort1.Write(addr, 0, 9)
         Application.DoEvents()
 
-        RxString = ""
 
         _100msCounter = 0
         While RxString.Contains("0A 0D") = False

@@ -38,11 +38,11 @@ Partial Public Class frmMain
         Threading.Thread.Sleep(1)
 
         DataStream(0) = Asc("r") 'read address
+        RxString = "" 'Reset Rx String to null
         SerialPort1.Write(DataStream, 0, 1)
 
         Application.DoEvents()
 
-        RxString = "" 'Reset Rx String to null
         _100msCounter = 0
 
         'Wait loop until received correct string
@@ -162,10 +162,10 @@ Partial Public Class frmMain
         DataStream(6) = Asc("S") 'Confirmation that next byte is final one
         DataStream(7) = 10 'line feed
         DataStream(8) = 13 'carriage return
+        RxString = "" 'Reset Rx String to null
         SerialPort1.Write(DataStream, 0, 9)
         Application.DoEvents()
 
-        RxString = "" 'Reset Rx String to null
         _100msCounter = 0
 
         'Wait loop until received correct string
@@ -215,11 +215,11 @@ Partial Public Class frmMain
         DataStream(6) = 0 'false
         DataStream(7) = 10 'line feed
         DataStream(8) = 13 'carriage return
+        RxString = ""
         SerialPort1.Write(DataStream, 0, 9)
 
         Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
         'Wait loop until received correct string
         Do While Not RxString.Contains("0A 0D")
@@ -272,11 +272,11 @@ Partial Public Class frmMain
         DataStream(6) = tbl
         DataStream(7) = 10 'line feed
         DataStream(8) = 13 'carriage return
+        RxString = ""
         SerialPort1.Write(DataStream, 0, 9)
 
         Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
         'Wait loop until received correct string
         Do While Not RxString.Contains("0A 0D")
@@ -323,11 +323,11 @@ Partial Public Class frmMain
         DataStream(6) = 0 'false
         DataStream(7) = 10 'line feed
         DataStream(8) = 13 'carriage return
+        RxString = ""
         SerialPort1.Write(DataStream, 0, 9)
 
         Application.DoEvents()
 
-        RxString = ""
         _100msCounter = 0
 
         'Wait loop until received correct string
@@ -375,11 +375,11 @@ Partial Public Class frmMain
         Dim DataStream(1) As Byte 'Declare 2 byte variable
         DataStream(0) = Asc("R") 'Load 1 byte in
 
+        RxString = "" 'Reset Rx String to null
         SerialPort1.Write(DataStream, 0, 1)
 
         Application.DoEvents()
 
-        RxString = "" 'Reset Rx String to null
         _100msCounter = 0
 
         'Wait loop until received correct string
@@ -454,11 +454,11 @@ Partial Public Class frmMain
         DataStream(6) = 0
         DataStream(7) = 10 'line feed
         DataStream(8) = 13 'carriage return
+        RxString = "" 'Reset Rx String to null
         SerialPort1.Write(DataStream, 0, 9)
 
         Application.DoEvents()
 
-        RxString = "" 'Reset Rx String to null
         _100msCounter = 0
 
         'Wait loop until received correct string

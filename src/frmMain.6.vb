@@ -600,10 +600,10 @@ errEnd:
         mTx(6) = &H0
         mTx(7) = &HA
         mTx(8) = &HD
+        RxString = ""
         SerialPort1.Write(mTx, 0, 9)
 
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
 
         ' This wait ends only when the terminator arrives. Application.DoEvents keeps the form
@@ -685,10 +685,10 @@ errEnd:
         mTx(6) = &H0
         mTx(7) = &HA
         mTx(8) = &HD
+        RxString = ""
         SerialPort1.Write(mTx, 0, 9)
 
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
 
         While RxString.Contains("0A 0D") = False
@@ -737,10 +737,10 @@ errEnd:
         mTx(6) = &H0
         mTx(7) = &HA
         mTx(8) = &HD
+        RxString = ""
         SerialPort1.Write(mTx, 0, 9)
 
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
 
         While RxString.Contains("0A 0D") = False
@@ -786,10 +786,10 @@ errEnd:
         mTx(6) = &H0
         mTx(7) = &HA
         mTx(8) = &HD
+        RxString = ""
         SerialPort1.Write(mTx, 0, 9)
 
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
 
         While RxString.Contains("0A 0D") = False
@@ -835,10 +835,10 @@ errEnd:
         mTx(6) = &H0
         mTx(7) = &HA
         mTx(8) = &HD
+        RxString = ""
         SerialPort1.Write(mTx, 0, 9)
 
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
 
         While RxString.Contains("0A 0D") = False
@@ -884,10 +884,10 @@ errEnd:
         mTx(6) = &H0
         mTx(7) = &HA
         mTx(8) = &HD
+        RxString = ""
         SerialPort1.Write(mTx, 0, 9)
 
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
 
         While RxString.Contains("0A 0D") = False
@@ -930,10 +930,10 @@ errEnd:
         mTx(6) = &H0
         mTx(7) = &HA
         mTx(8) = &HD
+        RxString = ""
         SerialPort1.Write(mTx, 0, 9)
 
         Application.DoEvents()
-        RxString = ""
         _100msCounter = 0
 
         ' This loop has no _100msCounter check. EnableBtns is called on every pass while waiting.

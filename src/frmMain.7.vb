@@ -93,13 +93,13 @@ Partial Public Class frmMain
         WriteBuffer(7) = &HA
         WriteBuffer(8) = &HD
 
+        RxString = ""
         ' Only 9 of the 10 buffer bytes are sent. The frame ends in 0A 0D, the same pair the wait
         ' loop looks for in the reply.
         SerialPort1.Write(WriteBuffer, 0, 9)
         Application.DoEvents()
 
         ' Wait for return value
-        RxString = ""
         _100msCounter = 0
 
         ' DoEvents lets the receive side fill RxString and lets _100msCounter advance. The wait
