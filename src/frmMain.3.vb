@@ -631,10 +631,10 @@ Partial Public Class frmMain
                 Msgs.Text = Msgs.Text & loopCounter & ": " & ReadOLEDEEPROM(loopCounter) & vbCrLf
             End If
 
-            ' This check runs on every pass, so it can only fire once addresses 16 to 18 have
-            ' filled boxes 0 to 2. Three FF bytes there stop the read and re-enable the buttons
-            ' before ScanDirection and FlagFailCodeEntered are set.
-            If txtBoxArray(0).Text = "FF" And txtBoxArray(1).Text = "FF" And txtBoxArray(2).Text = "FF" Then
+            ' This check fires only once addresses 16 to 18 have filled boxes 0 to 2. Three FF
+            ' bytes there stop the read and re-enable the buttons before ScanDirection and
+            ' FlagFailCodeEntered are set.
+            If loopCounter > 17 And txtBoxArray(0).Text = "FF" And txtBoxArray(1).Text = "FF" And txtBoxArray(2).Text = "FF" Then
                 MessageBox.Show("Serial communication or device Issue, Confirm a good device is plugged in, then Check cables")
                 EnableBtns()
                 Exit Sub

@@ -97,10 +97,11 @@ Partial Public Class frmMain
         Application.DoEvents()
         _100msCounter = 0
 
-        ' This wait has no timeout. It ends only when RxString holds the text "0A 0D", which is
-        ' the hex form of the 10, 13 terminator. If no reply comes, the method never returns.
+        ' This wait ends when RxString holds the text "0A 0D", which is the hex form of the 10, 13
+        ' terminator. Each wait here gives up after 35 ticks with no reply, and the write stops.
         While RxString.Contains("0A 0D") = False
             Application.DoEvents()
+            If _100msCounter > 35 Then Exit Sub
         End While
         Threading.Thread.Sleep(30)
 
@@ -129,6 +130,7 @@ Partial Public Class frmMain
 
             While RxString.Contains("0A 0D") = False
                 Application.DoEvents()
+                If _100msCounter > 35 Then Exit Sub
             End While
         Next
 
@@ -140,7 +142,7 @@ Partial Public Class frmMain
             addr(3) = LoopByte
             ' LoopByte - 4 walks character positions 1-6, so the lot text needs at least 6
             ' characters.
-            addr(4) = Asc(Mid(txtNumLot.Text, LoopByte - 4, 1))  'Write lot number
+            addr(4) = Asc(Mid(Strings.Right(txtNumLot.Text, 6), LoopByte - 4, 1))  'Write lot number
             addr(5) = 0
             addr(6) = 0
             addr(7) = 10
@@ -155,6 +157,7 @@ Partial Public Class frmMain
 
             While RxString.Contains("0A 0D") = False
                 Application.DoEvents()
+                If _100msCounter > 35 Then Exit Sub
             End While
         Next
 
@@ -181,6 +184,7 @@ Partial Public Class frmMain
 
             While RxString.Contains("0A 0D") = False
                 Application.DoEvents()
+                If _100msCounter > 35 Then Exit Sub
             End While
         Next
 
@@ -208,6 +212,7 @@ Partial Public Class frmMain
 
             While RxString.Contains("0A 0D") = False
                 Application.DoEvents()
+                If _100msCounter > 35 Then Exit Sub
             End While
         Next
 
@@ -238,6 +243,7 @@ Partial Public Class frmMain
 
             While RxString.Contains("0A 0D") = False
                 Application.DoEvents()
+                If _100msCounter > 35 Then Exit Sub
             End While
             addr(0) = AscW("C")
             addr(1) = AscW("w")
@@ -258,6 +264,7 @@ Partial Public Class frmMain
 
             While RxString.Contains("0A 0D") = False
                 Application.DoEvents()
+                If _100msCounter > 35 Then Exit Sub
             End While
             num = num + 1
         Next
@@ -287,6 +294,7 @@ Partial Public Class frmMain
 
             While RxString.Contains("0A 0D") = False
                 Application.DoEvents()
+                If _100msCounter > 35 Then Exit Sub
             End While
             addr(0) = AscW("C")
             addr(1) = AscW("w")
@@ -307,6 +315,7 @@ Partial Public Class frmMain
 
             While RxString.Contains("0A 0D") = False
                 Application.DoEvents()
+                If _100msCounter > 35 Then Exit Sub
             End While
             num = num + 1
         Next
@@ -336,6 +345,7 @@ Partial Public Class frmMain
 
             While RxString.Contains("0A 0D") = False
                 Application.DoEvents()
+                If _100msCounter > 35 Then Exit Sub
             End While
             addr(0) = AscW("C")
             addr(1) = AscW("w")
@@ -356,6 +366,7 @@ Partial Public Class frmMain
 
             While RxString.Contains("0A 0D") = False
                 Application.DoEvents()
+                If _100msCounter > 35 Then Exit Sub
             End While
             num = num + 1
         Next
@@ -383,6 +394,7 @@ Partial Public Class frmMain
 
         While RxString.Contains("0A 0D") = False
             Application.DoEvents()
+            If _100msCounter > 35 Then Exit Sub
         End While
         addr(0) = AscW("C")
         addr(1) = AscW("w")
@@ -403,6 +415,7 @@ Partial Public Class frmMain
 
         While RxString.Contains("0A 0D") = False
             Application.DoEvents()
+            If _100msCounter > 35 Then Exit Sub
         End While
         addr(0) = AscW("C")
         addr(1) = AscW("w")
@@ -425,6 +438,7 @@ Partial Public Class frmMain
 
         While RxString.Contains("0A 0D") = False
             Application.DoEvents()
+            If _100msCounter > 35 Then Exit Sub
         End While
         addr(0) = AscW("C")
         addr(1) = AscW("w")
@@ -445,6 +459,7 @@ Partial Public Class frmMain
 
         While RxString.Contains("0A 0D") = False
             Application.DoEvents()
+            If _100msCounter > 35 Then Exit Sub
         End While
 
         'This is to STORE THE VALUE BACK TO EEPROM.
@@ -468,6 +483,7 @@ Partial Public Class frmMain
 
         While RxString.Contains("0A 0D") = False
             Application.DoEvents()
+            If _100msCounter > 35 Then Exit Sub
 
         End While
     End Sub
@@ -550,8 +566,19 @@ Partial Public Class frmMain
 
         If IsProductSelected() = False Then Exit Sub
 
+        ' Each character of the serial, lot and wafer texts fills one EEPROM byte, so shorter
+        ' texts are refused before anything is written.
+        If Len(txtNumSerial.Text) < 5 Or Len(txtNumLot.Text) < 6 Or Len(txtNumWafer.Text) < 4 Then
+            MessageBox.Show("Serial # needs 5 characters, Lot # 6 and Wafer # 4.")
+            Exit Sub
+        End If
+
         Application.DoEvents()
         EEPROMWrite()
+        ' EEPROMWrite stops when a wait passes 35 ticks with no reply.
+        If _100msCounter > 35 Then
+            MessageBox.Show("Serial communication or device Issue, Confirm a good device is plugged in, then Check cables")
+        End If
 
         Threading.Thread.Sleep(1)
         Application.DoEvents()
@@ -672,7 +699,10 @@ Partial Public Class frmMain
         _100msCounter = 0
         While RxString.Contains("0A 0D") = False
             Application.DoEvents()
-            If _100msCounter > 2 Then Return CheckSerialResponseTime()
+            If _100msCounter > 2 Then
+                EnableBtns()
+                Return CheckSerialResponseTime()
+            End If
         End While
 
         Dim stringarray(1) As Char
@@ -724,9 +754,13 @@ Partial Public Class frmMain
 
         _100msCounter = 0
 
-        ' This wait has no timeout, so it returns only when a terminator arrives.
+        ' The wait gives up after 2 ticks with no terminator and returns "FF".
         While RxString.Contains("0A 0D") = False
             Application.DoEvents()
+            If _100msCounter > 2 Then
+                EnableBtns()
+                Return CheckSerialResponseTime()
+            End If
         End While
 
 
@@ -836,6 +870,7 @@ Partial Public Class frmMain
             Application.DoEvents()
             If _100msCounter > 2 Then
                 SerialTransmissionFlag = False
+                EnableBtns()
                 Exit Sub
             End If
         End While
@@ -903,6 +938,7 @@ Partial Public Class frmMain
             Application.DoEvents()
             If _100msCounter > 2 Then
                 SerialTransmissionFlag = False
+                EnableBtns()
                 Exit Sub
             End If
         End While
@@ -959,6 +995,7 @@ Partial Public Class frmMain
             Application.DoEvents()
             If _100msCounter > 2 Then
                 SerialTransmissionFlag = False
+                EnableBtns()
                 Exit Sub
             End If
         End While
@@ -1006,11 +1043,11 @@ Partial Public Class frmMain
         Application.DoEvents()
 
         _100msCounter = 0
-        ' This wait has no timeout. RegAddr is not range-checked, so a value above 255 throws when
-        ' it is placed in the frame byte.
+        ' The wait gives up after 5 ticks, as ReadOLEDSerial does, and returns "FF". RegAddr is not
+        ' range-checked, so a value above 255 throws when it is placed in the frame byte.
         While RxString.Contains("0A 0D") = False
             Application.DoEvents()
-
+            If _100msCounter > 5 Then Return CheckSerialResponseTime()
         End While
 
         Dim stringarray(1) As Char

@@ -224,6 +224,9 @@ Partial Public Class frmMain
         'Wait loop until received correct string
         Do While Not RxString.Contains("0A 0D")
             Application.DoEvents()
+            If _100msCounter > 20 Then
+                Return CheckSerialResponseTime()
+            End If
         Loop
         Dim Tempstring(1) As Char
         ' Offset 6 is the third byte's pair. In "AA BB CC 0A 0D" it gives "CC".
@@ -544,7 +547,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub btnProdDSVGA_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btnProdSXGA150.Click
+    Private Sub btnProdDSVGA_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
 
         DUT = "2Kx2K"
         SetupProduct()

@@ -97,7 +97,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub radioSerialModeSPI_CheckedChanged(sender As Object, e As EventArgs)
-        DeviceSerialMode = "I"
+        DeviceSerialMode = "S"
     End Sub
 
     Private Sub CreateDefaultsFolder()
@@ -244,7 +244,7 @@ Partial Public Class frmMain
 
             ' First check if we need to program this page
             atLeastOneByteToProgram = False
-            For M = 0 To PAGE_SIZE
+            For M = 0 To PAGE_SIZE - 1
                 If mem(L + M) <> &HFF Then
                     atLeastOneByteToProgram = True
                     Exit For
@@ -260,7 +260,7 @@ Partial Public Class frmMain
                     ACKread = Nothing
                     setAddress(L)
 
-                    For M = 0 To PAGE_SIZE
+                    For M = 0 To PAGE_SIZE - 1
                         mTx(0) = mem(L + M)
                         SerialPort1.Write(mTx, 0, 1)
                     Next
@@ -268,12 +268,18 @@ Partial Public Class frmMain
                     ' Read prompt 
                     Application.DoEvents()
                     Thread.Sleep(3 * 10)
+                    _100msCounter = 0
                     ' ACKread starts as Nothing, and VB string comparison treats Nothing as equal
                     ' to "". So the loop runs until ReadExisting returns any text at all. A
                     ' leading "K" means the page was accepted; a leading "N" adds "Write Failed".
-                    ' Any other reply also ends the wait.
+                    ' Any other reply also ends the wait. No reply within 20 ticks also adds
+                    ' "Write Failed" and stops the programming.
                     While ACKread = ""
                         Application.DoEvents()
+                        If _100msCounter > 20 Then
+                            Msgs.Text = Msgs.Text & "Write Failed" & vbCrLf
+                            Exit Sub
+                        End If
                         ACKread = SerialPort1.ReadExisting()
                         If InStr(ACKread, "K") = 1 Then
                             ' Just get another back
@@ -304,12 +310,11 @@ Partial Public Class frmMain
             Exit Sub
         End If
 
-        If OpenFileDialog1.ShowDialog() <> DialogResult.OK Then Exit Sub
-
         With OpenFileDialog1
             OpenFileDialog1.Title = "Hex file to load"
             OpenFileDialog1.DefaultExt = ".hex"
             OpenFileDialog1.Filter = "Hex (*.hex)|*.hex|All Files (*.*)|*.*"
+            If OpenFileDialog1.ShowDialog() <> DialogResult.OK Then Exit Sub
 
             ' user has not selected a file/double clicked cancel
             If Len(OpenFileDialog1.FileName) = 0 Then Exit Sub
@@ -320,7 +325,7 @@ Partial Public Class frmMain
             End If
 
             ProgramFileTextBox.Text = OpenFileDialog1.FileName
-            LoadHexFile(OpenFileDialog1.FileName)
+            If LoadHexFile(OpenFileDialog1.FileName) = False Then Exit Sub
         End With
 
         ' The port must be open before the bootloader handshake. btnConnect also opens it if
@@ -412,9 +417,10 @@ Partial Public Class frmMain
     ''' <summary>
     ''' Parses Intel hex lines of the form ":LLAAAATT" followed by data. Type 0 is data, type 1 ends
     ''' the load, type 2 is ignored and type 4 sets memPtr. If the file ends without a type 1
-    ''' record, execution still falls through to GoodEOF and closes the file.
+    ''' record, execution still falls through to GoodEOF and closes the file. It returns False
+    ''' after an error.
     ''' </summary>
-    Public Sub LoadHexFile(ByVal name As String)  'load Intel hex file into 32K memory area
+    Public Function LoadHexFile(ByVal name As String) As Boolean  'load Intel hex file into 32K memory area
 
         Dim memPtr As Long
         Dim ln As String
@@ -472,22 +478,23 @@ Partial Public Class frmMain
 
                 Case 4    'Record Type 4 - the "High order Address" For the subsequent addresses (large than 64K boundary)
                     If reclen <> 2 Then GoTo errEnd
-                    ' The two data bytes are taken low byte first. Example: data "0001" gives
-                    ' memPtr &H0100, which is added as is to each following record address.
-                    memPtr = Val("&H" & Mid(ln, 3, 2) & Mid(ln, 1, 2))
+                    ' The two data bytes are the upper 16 bits of the address. Example: data "0001"
+                    ' gives memPtr &H10000, which is added to each following record address.
+                    memPtr = Val("&H" & Mid(ln, 1, 4)) * 65536
             End Select
         End While
 
 GoodEOF:
         FileClose(fnum)
-        Exit Sub
+        Return True
 
 LoadHexFileErr:
         MsgBox("Error opening '" & name & "' for input")
-        Exit Sub
+        Exit Function
 errEnd:
+        FileClose(fnum)
         MsgBox("Error loading hex file")
-    End Sub
+    End Function
 
     ''' <summary>
     ''' Saves register 2, turns the display off by writing F0, and sets registers 103–105 and 18. It
@@ -538,8 +545,9 @@ errEnd:
         Next
 
         txtSoftMesg.Text = "Calculating Temperature Offset Value." & vbCrLf
-        OffsetVal = Hex(CInt(retVal))
-        ' Only a single hex digit is padded. Values of 256 or more keep three or more digits.
+        ' The register holds the offset as a signed byte, so a negative offset is written in two's
+        ' complement: -9 gives "F7". Only a single hex digit is padded.
+        OffsetVal = Hex(CInt(retVal) And 255)
         If Len(OffsetVal) = 1 Then
             OffsetVal = "0" & OffsetVal
         End If
@@ -606,10 +614,14 @@ errEnd:
         Application.DoEvents()
         _100msCounter = 0
 
-        ' This wait ends only when the terminator arrives. Application.DoEvents keeps the form
-        ' responsive meanwhile.
+        ' This wait ends when the terminator arrives, or after 2 ticks without it.
+        ' Application.DoEvents keeps the form responsive meanwhile.
         While RxString.Contains("0A 0D") = False
             Application.DoEvents()
+            If _100msCounter > 2 Then
+                SerialTransmissionFlag = False
+                Exit Sub
+            End If
         End While
 
         Dim tmpMac(1) As Char
@@ -697,6 +709,7 @@ errEnd:
             ' gets its own window.
             If _100msCounter > 2 Then
                 SerialTransmissionFlag = False
+                EnableBtns()
                 Exit Sub
             End If
         End While
@@ -747,6 +760,7 @@ errEnd:
             Application.DoEvents()
             If _100msCounter > 2 Then
                 SerialTransmissionFlag = False
+                EnableBtns()
                 Exit Sub
             End If
         End While
@@ -796,6 +810,7 @@ errEnd:
             Application.DoEvents()
             If _100msCounter > 2 Then
                 SerialTransmissionFlag = False
+                EnableBtns()
                 Exit Sub
             End If
         End While
@@ -845,6 +860,7 @@ errEnd:
             Application.DoEvents()
             If _100msCounter > 2 Then
                 SerialTransmissionFlag = False
+                EnableBtns()
                 Exit Sub
             End If
         End While
@@ -936,11 +952,13 @@ errEnd:
         Application.DoEvents()
         _100msCounter = 0
 
-        ' This loop has no _100msCounter check. EnableBtns is called on every pass while waiting.
         While RxString.Contains("0A 0D") = False
             Application.DoEvents()
-            EnableBtns()
+            If _100msCounter > 2 Then
+                Return (CheckSerialResponseTime())
+            End If
         End While
+        EnableBtns()
 
         tmpMac = RxString.ToCharArray(6, 2)
         tmpCmd = New String(tmpMac)

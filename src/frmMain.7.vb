@@ -307,14 +307,14 @@ Partial Public Class frmMain
 
         Dim DevAddress As Byte
         Dim RegAddress As Byte
-        Dim RegData As Byte
+        Dim RegData As Integer
         Dim ReadBack As String
 
         DevAddress = Hex2Dec(DevAddBox.Text)
         RegAddress = Hex2Dec(Read1RegBox.Text)
-        ' The data field is converted as a decimal number, while the two address fields go through
-        ' Hex2Dec.
-        RegData = Write1RegBox.Text
+        ' The data field is hex, as the address fields are; Write1Register refuses a value above
+        ' FF.
+        RegData = Hex2Dec(Write1RegBox.Text)
 
         ReadBack = Write1Register(DevAddress, RegAddress, RegData)
 

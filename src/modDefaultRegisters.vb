@@ -26,7 +26,7 @@ Module modDefaultRegisters
     Public Sub ClearDefaultsRegs()
         'Public no longer used
         Dim I As Integer
-        For I = 0 To 143
+        For I = 0 To 144
             DefaultRegs(I) = "NA"
             ' Names are cleared to an empty string while values are cleared to "NA". An
             ' unnamed slot and an unset value therefore carry different markers, and code that
@@ -41,7 +41,7 @@ Module modDefaultRegisters
     ''' </summary>
     Public Sub ClearDefaultRegValues()
         Dim I As Integer
-        For I = 0 To 143
+        For I = 0 To 144
             DefaultRegs(I) = "NA"
         Next
     End Sub

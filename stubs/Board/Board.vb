@@ -38,9 +38,22 @@ Module Board
         ' One stream each way: a stream that both reads and writes puts read bytes back on the line.
         LineIn = New FileStream(args(0), FileMode.Open, FileAccess.Read, FileShare.ReadWrite, 1)
         LineOut = New FileStream(args(0), FileMode.Open, FileAccess.Write, FileShare.ReadWrite, 1)
+        ' What the program sent while the board was off is not seen: the bytes the line holds at
+        ' power-up are dropped, until it has been quiet for 300 ms.
+        Dim first(0) As Byte
+        Dim pending As Tasks.Task(Of Integer) = LineIn.ReadAsync(first, 0, 1)
+        While pending.Wait(300)
+            pending = LineIn.ReadAsync(first, 0, 1)
+        End While
         Console.WriteLine("Board on " & args(0) & ", " & Temperature & " C, firmware " & FirmwareVersion.ToString("X2"))
         Do
-            Dim b As Integer = LineIn.ReadByte()
+            Dim b As Integer
+            If pending IsNot Nothing Then
+                b = If(pending.Result = 1, first(0), -1)
+                pending = Nothing
+            Else
+                b = LineIn.ReadByte()
+            End If
             If b < 0 Then Exit Do
             FrameStart = Stopwatch.StartNew()
             If b = AscW("C") Then
@@ -51,9 +64,10 @@ Module Board
                 Console.WriteLine("Boot loader entered")
                 Reply(New Byte() {AscW("A")})
             ElseIf b = 0 Then
-                Dim page() As Byte = ReadBytes(3 + 65)
-                If page Is Nothing Then Exit Do
-                ProgramPage(page)
+                Dim header() As Byte = ReadBytes(3)
+                Dim data() As Byte = If(header Is Nothing, Nothing, ReadBytes(header(2)))
+                If data Is Nothing Then Exit Do
+                ProgramPage(header.Concat(data).ToArray())
             End If
         Loop
     End Sub
@@ -150,8 +164,8 @@ Module Board
     End Sub
 
     ''' <summary>
-    ''' A boot loader page: hi, lo, 40h and 65 data bytes, written into the flash image at
-    ''' hi * 256 + lo. Answers K, or N when the page falls outside the image.
+    ''' A boot loader page: hi, lo, the count 40h and that many data bytes, written into the flash
+    ''' image at hi * 256 + lo. Answers K, or N when the page falls outside the image.
     ''' </summary>
     Private Sub ProgramPage(ByVal page() As Byte)
         Dim address As Integer = page(0) * 256 + page(1)
