@@ -29,15 +29,17 @@ Partial Public Class Jobs
     <Fact>
     Public Sub Job25_ProgramWritesEveryPageOfTheHexFileIntoTheBoard()
         Dim first() As Byte = Enumerable.Range(1, 16).Select(Function(i) CByte(i * 3)).ToArray()
+        ' The second record runs over into the next page, with a 00 as that page's first byte.
         Dim second() As Byte = {&HDE, &HAD, &HBE, &HEF, &H0, &H1, &H2, &H3}
         Dim mark As Integer = S.BoardLineCount()
-        Program("firmware", {Record(4, 0, {0, 0}), Record(0, &H100, first), Record(0, &H150, second), Record(1, 0, {})})
+        ' The configuration bytes at 300000h (type 4 record 0030) lie outside the flash.
+        Program("firmware", {Record(4, 0, {0, 0}), Record(0, &H100, first), Record(0, &H13C, second), Record(4, 0, {0, &H30}), Record(0, 0, {&H11, &H22}), Record(1, 0, {})})
         Dim flash As New Dictionary(Of Integer, Byte)
         For Each page As String In S.BoardLines(mark).Where(Function(l) l.StartsWith("Page "))
             Assert.EndsWith(" K", page)
             Dim address As Integer = Convert.ToInt32(page.Substring(5, 4), 16)
             Dim bytes() As String = page.Substring(11).Split(" "c)
-            For i As Integer = 0 To 64
+            For i As Integer = 0 To 63
                 flash(address + i) = Convert.ToByte(bytes(i), 16)
             Next
         Next
@@ -45,7 +47,7 @@ Partial Public Class Jobs
         For Each cell As KeyValuePair(Of Integer, Byte) In flash
             Dim expected As Byte = &HFF
             If cell.Key >= &H100 AndAlso cell.Key < &H110 Then expected = first(cell.Key - &H100)
-            If cell.Key >= &H150 AndAlso cell.Key < &H158 Then expected = second(cell.Key - &H150)
+            If cell.Key >= &H13C AndAlso cell.Key < &H144 Then expected = second(cell.Key - &H13C)
             Assert.Equal(expected, cell.Value)
         Next
         Assert.EndsWith("Finished." & vbCrLf, S.Text("Msgs"))
@@ -57,7 +59,8 @@ Partial Public Class Jobs
         Dim mark As Integer = S.BoardLineCount()
         Program("not-hex", {"0400000012345678", Record(1, 0, {})})
         Assert.Equal({"Error loading hex file"}, S.TakeMessages())
-        Assert.DoesNotContain(S.BoardLines(mark), Function(l) l.StartsWith("Page "))
+        Assert.Empty(S.BoardLines(mark))
+        Assert.DoesNotContain("Finished.", S.Text("Msgs"))
     End Sub
 
 End Class

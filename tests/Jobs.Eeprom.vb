@@ -53,7 +53,30 @@ Partial Public Class Jobs
         Dim log() As String = S.Text("Msgs").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal({"183: " & Today.Month.ToString("X2"), "184: " & Today.Day.ToString("X2"), "185: " & (Today.Year \ 100).ToString("X2"), "186: " & (Today.Year Mod 100).ToString("X2")}, log.Skip(log.Length - 4).ToArray())
         Assert.Contains("Reg: 16, Value:  " & written(0).TrimStart("0"c), log)
+        ' Written again as read, with "L1" before the lot, the lot stays the same.
+        S.Click("btnEEPROMWrite")
+        S.Ui(Sub() S.Field(Of TextBox)("txtNumLot").Text = "")
+        S.Click("btnReadEEPROM")
+        Assert.Equal("L1ABC123", S.Text("txtNumLot"))
         Assert.Empty(S.TakeMessages())
+    End Sub
+
+    <Fact>
+    Public Sub Job11_AShortSerialNumberIsRefusedBeforeAnyByteIsWritten()
+        S.ChoosePort()
+        Dim mark As Integer = S.BoardLineCount()
+        S.Ui(Sub() S.Field(Of TextBox)("txtNumSerial").Text = "S01")
+        S.Click("btnEEPROMWrite")
+        Assert.Equal({"Serial # needs 5 characters, Lot # 6 and Wafer # 4."}, S.TakeMessages())
+        Assert.Empty(S.BoardLines(mark))
+    End Sub
+
+    <Fact>
+    Public Sub Job11_WithTheBoardNotAnsweringWriteStopsWithTheDeviceIssueMessage()
+        WithTheBoardOff(Sub()
+                            WriteEeprom(Enumerable.Repeat("1", 8).ToArray())
+                            Assert.Equal({DeviceIssue}, S.TakeMessages())
+                        End Sub)
     End Sub
 
     <Fact>
@@ -75,6 +98,11 @@ Partial Public Class Jobs
         S.Click("A2DReadbtn")
         ' 25 C on a 10-bit count of -60 to 80 C.
         Assert.Equal(CInt(Math.Round(1023 * 85 / 140)).ToString(), S.Text("A2Ddata"))
+        ' With no answer the read gives up and leaves the next one free to go.
+        WithTheBoardOff(Sub() S.Click("A2DReadbtn", 10))
+        S.Ui(Sub() S.Field(Of TextBox)("A2Ddata").Text = "")
+        S.Click("A2DReadbtn")
+        Assert.Equal(CInt(Math.Round(1023 * 85 / 140)).ToString(), S.Text("A2Ddata"))
     End Sub
 
     <Fact>
@@ -90,6 +118,11 @@ Partial Public Class Jobs
         S.Click("CalibrateBtn", 180)
         Assert.InRange(Double.Parse(S.Text("txtCurrentTemp")), 29.9, 30.1)
         Assert.Equal("Temperature Sensor Calibration Complete." & vbCrLf, S.Text("txtSoftMesg"))
+        ' Colder than the sensor reads: a negative offset, -9 as a signed byte.
+        S.Ui(Sub() S.Field(Of TextBox)("txtCalibrationTemperature").Text = "15")
+        S.Click("CalibrateBtn", 180)
+        Assert.Contains("W0 68 F7 00 00 -> 00 F7", S.BoardLines(mark))
+        Assert.InRange(Double.Parse(S.Text("txtCurrentTemp")), 14.5, 15.5)
     End Sub
 
     <Fact>

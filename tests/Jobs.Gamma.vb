@@ -23,6 +23,16 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
+    Public Sub Job13_FpgaWriteAndReadWithTheBoardNotAnsweringGiveUpAndEnableTheButtons()
+        WithTheBoardOff(Sub()
+                            S.Click("btnFPGAWrite", 30)
+                            S.Click("btnFPGARead", 30)
+                            Assert.Equal(Enumerable.Repeat("FF", 7), Texts("txtBoxFPGAArray"))
+                            Assert.True(S.Ui(Function() S.Field(Of Button)("btnFPGAWrite").Enabled))
+                        End Sub)
+    End Sub
+
+    <Fact>
     Public Sub Job15_WriteThenReadBringsEachColourTableBackApartFromTheOthers()
         S.ChoosePort()
         Dim red() As String = {"1000", "15", "256", "300", "511", "600", "700", "1023"}

@@ -92,13 +92,20 @@ Partial Public Class Jobs
 
     <Fact>
     Public Sub Job04_ReadWithTheBoardNotAnsweringGivesFFAndTheDeviceIssueMessage()
+        WithTheBoardOff(Sub()
+                            S.Click("btnReadRegisters")
+                            Assert.Equal({"FF", "FF", "FF"}, Texts("txtBoxArray").Take(3).ToArray())
+                            Assert.Equal({DeviceIssue}, S.TakeMessages())
+                            Assert.True(S.Ui(Function() S.Field(Of Button)("btnReadRegisters").Enabled))
+                        End Sub)
+    End Sub
+
+    ''' <summary>Runs work with the board switched off, then switches a new board on.</summary>
+    Private Sub WithTheBoardOff(ByVal work As Action)
         S.ChoosePort()
         S.StopBoard()
         Try
-            S.Click("btnReadRegisters")
-            Assert.Equal({"FF", "FF", "FF"}, Texts("txtBoxArray").Take(3).ToArray())
-            Assert.Equal({DeviceIssue}, S.TakeMessages())
-            Assert.True(S.Ui(Function() S.Field(Of Button)("btnReadRegisters").Enabled))
+            work()
         Finally
             S.StartBoard()
         End Try

@@ -60,14 +60,26 @@ Public Class Station
     ''' <summary>Runs work on the program's UI thread, as an event of the form runs.</summary>
     Public Function Ui(Of T)(ByVal work As Func(Of T), Optional ByVal seconds As Integer = 60) As T
         Dim result As T, failure As Exception = Nothing
-        Dim done As IAsyncResult = Form.BeginInvoke(New MethodInvoker(Sub()
-                                                                           Try
-                                                                               result = work()
-                                                                           Catch ex As Exception
-                                                                               failure = ex
-                                                                           End Try
-                                                                       End Sub))
-        If Not done.AsyncWaitHandle.WaitOne(seconds * 1000) Then Throw New TimeoutException("the program did not finish within " & seconds & " s")
+        Dim done As New ManualResetEvent(False)
+        Dim run As MethodInvoker = Nothing
+        run = Sub()
+                  ' Mono fires no timer tick while a tick runs, so work that ran inside the DoEvents
+                  ' of the program's 100 ms tick would find the program's timeouts stopped: it is
+                  ' posted again a little later, until it runs from the main loop.
+                  If New StackTrace().GetFrames().Any(Function(f) f.GetMethod().Name = "tmr100ms_Tick") Then
+                      Tasks.Task.Delay(10).ContinueWith(Sub(delay) Form.BeginInvoke(run))
+                      Return
+                  End If
+                  Try
+                      result = work()
+                  Catch ex As Exception
+                      failure = ex
+                  Finally
+                      done.Set()
+                  End Try
+              End Sub
+        Form.BeginInvoke(run)
+        If Not done.WaitOne(seconds * 1000) Then Throw New TimeoutException("the program did not finish within " & seconds & " s")
         If failure IsNot Nothing Then Throw New InvalidOperationException("the program threw", failure)
         Return result
     End Function
@@ -120,6 +132,7 @@ Public Class Station
 
     ''' <summary>Powers the board on: a new board, blank as it leaves the factory.</summary>
     Public Sub StartBoard()
+        Dim mark As Integer = BoardLineCount()
         Dim start As New ProcessStartInfo("mono", """" & Path.Combine(Folder, "Board.exe") & """ " & BoardTty & " 25")
         start.UseShellExecute = False
         start.RedirectStandardOutput = True
@@ -128,7 +141,7 @@ Public Class Station
                                                  If e.Data IsNot Nothing Then SyncLock BoardLog : BoardLog.Add(e.Data) : End SyncLock
                                              End Sub
         Board.BeginOutputReadLine()
-        WaitFor(Function() BoardLines(0).Any(Function(l) l.StartsWith("Board on")), 30)
+        WaitFor(Function() BoardLines(mark).Any(Function(l) l.StartsWith("Board on")), 30)
     End Sub
 
     Public Sub StopBoard()
