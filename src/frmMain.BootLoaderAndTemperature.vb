@@ -13,8 +13,6 @@ Partial Public Class frmMain
         If IsProductSelected() = False Then Exit Sub
 
         DisableBtns()
-        Dim tmpstring As String = ""
-        Dim tmpstring2 As String = ""
         Dim tmpValue, tmpValue2 As Integer
         AccessingSerialPort = True
 
@@ -424,7 +422,6 @@ Partial Public Class frmMain
 
         Dim memPtr As Long
         Dim ln As String
-        Dim tmpstring As String
         Dim addr As Long
         Dim rectyp As Byte
         Dim reclen As Integer
@@ -453,7 +450,6 @@ Partial Public Class frmMain
 
             If LSet(ln, 1) <> ":" Then GoTo errEnd
 
-            tmpstring = ln
             ln = Mid$(ln, 2)
             reclen = Hex2Dec(LSet(ln, 2))
             ln = Mid$(ln, 3)
@@ -915,9 +911,8 @@ errEnd:
 
         tmpMac = RxString.ToCharArray(6, 2)
         tmpCmd = New String(tmpMac)
-        Dim tmpstring As String = tmpCmd
         SerialTransmissionFlag = False
-        Return (tmpstring)
+        Return (tmpCmd)
 
     End Function
 
@@ -962,9 +957,8 @@ errEnd:
 
         tmpMac = RxString.ToCharArray(6, 2)
         tmpCmd = New String(tmpMac)
-        Dim tmpstring As String = tmpCmd
         SerialTransmissionFlag = False
-        Return (tmpstring)
+        Return (tmpCmd)
 
     End Function
 

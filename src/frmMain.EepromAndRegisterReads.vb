@@ -228,7 +228,7 @@ Partial Public Class frmMain
             addr(1) = AscW("w")
             addr(2) = AscW("1")
             addr(3) = LoopByte
-            addr(4) = CStr(Fix(Val(txtBoxVGNArray(num).Text) / 256))   'Write register
+            addr(4) = Fix(Val(txtBoxVGNArray(num).Text) / 256)   'Write register
             addr(5) = 0
             addr(6) = 0
             addr(7) = 10
@@ -249,7 +249,7 @@ Partial Public Class frmMain
             addr(1) = AscW("w")
             addr(2) = AscW("1")
             addr(3) = LoopByte + 1
-            addr(4) = CStr(Fix(Val(txtBoxVGNArray(num).Text) Mod 256))  'Write register
+            addr(4) = Fix(Val(txtBoxVGNArray(num).Text) Mod 256)  'Write register
             addr(5) = 0
             addr(6) = 0
             addr(7) = 10
@@ -279,7 +279,7 @@ Partial Public Class frmMain
             addr(1) = AscW("w")
             addr(2) = AscW("1")
             addr(3) = LoopByte
-            addr(4) = CStr(Fix(Val(txtBoxVGNArray(num).Text) / 256))   'Write register
+            addr(4) = Fix(Val(txtBoxVGNArray(num).Text) / 256)   'Write register
             addr(5) = 0
             addr(6) = 0
             addr(7) = 10
@@ -300,7 +300,7 @@ Partial Public Class frmMain
             addr(1) = AscW("w")
             addr(2) = AscW("1")
             addr(3) = LoopByte + 1
-            addr(4) = CStr(Fix(Val(txtBoxVGNArray(num).Text) Mod 256))  'Write register
+            addr(4) = Fix(Val(txtBoxVGNArray(num).Text) Mod 256)  'Write register
             addr(5) = 0
             addr(6) = 0
             addr(7) = 10

@@ -345,7 +345,7 @@ Partial Public Class frmMain
 
         Loop
         Dim Tempstring(1) As Char 'convert received string into a char array of 2 bytes
-        Dim FWVERStr, Firmware As String
+        Dim FWVERStr As String
         Dim FWVERInt As Single
         FWVERStr = ""
         If RxString <> "" Then
@@ -353,14 +353,13 @@ Partial Public Class frmMain
             FWVERStr = Tempstring(0) & Tempstring(1) 'Convert the Firmware revision string to a hex string
         End If
 
-        Firmware = FWVERStr
         ' The reply pair is scaled by a tenth for display: hex 2A (42) is shown as 4.2. The raw
         ' two-digit string is what gets returned.
         FWVERInt = Hex2Dec(FWVERStr) / 10
 
         txtFWversion.Text = FWVERInt.ToString 'Convert the HEX string to a decimal string once more
         SerialTransmissionFlag = False 'no longer in serial transmission
-        Return Firmware
+        Return FWVERStr
     End Function
 
     'Read Register for SVGA production

@@ -70,11 +70,10 @@ Partial Public Class frmMain
 #Region "Setup"
 
     Private Function GetUserName() As String
-        Dim lg As Integer
         Dim UserName As String = New String(" ", 50)
         Dim BufferSize As Integer = 50
 
-        lg = Me.GetUserName(UserName, BufferSize)
+        Me.GetUserName(UserName, BufferSize)
 
         ' The name is taken up to the first null character, so the call above must leave one in
         ' the 50-character buffer.
@@ -460,7 +459,6 @@ Partial Public Class frmMain
         ' This event runs on a thread pool thread, not the UI thread, so the text box is updated
         ' through ReceivedText.
         Dim byteslength As Integer
-        Dim TempRXString As String
 
         byteslength = SerialPort1.BytesToRead
         ' Nothing is read until at least ExpectedByteCount bytes are buffered. A shorter reply
@@ -480,10 +478,9 @@ Partial Public Class frmMain
             Next
             ReceivedText(sb.ToString.ToUpper)
 
-            TempRXString = sb.ToString.ToUpper
             ' RxString is set only after the UI thread has shown the same text, because Invoke in
             ' ReceivedText blocks until then.
-            RxString = TempRXString
+            RxString = sb.ToString.ToUpper
 
         Else
             Exit Sub
@@ -536,7 +533,7 @@ Partial Public Class frmMain
         If Not IsProductSelected() Then Exit Sub
 
         Dim tempbyte As Byte = 0
-        Dim loopbracknt, loopCounter As Integer
+        Dim loopCounter As Integer
 
         ' The read opens the port itself if it is closed, using whatever settings SerialPort1
         ' currently holds.
@@ -564,7 +561,6 @@ Partial Public Class frmMain
         For loopCounter = 0 To 186
             If loopCounter = 0 Then
                 tempbyte = ReadOLEDSerial(loopCounter)
-                Chr(tempbyte)
             End If
 
             If loopCounter < 5 Then

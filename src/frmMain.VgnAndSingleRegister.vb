@@ -57,7 +57,6 @@ Partial Public Class frmMain
 
     Private Function ReadVGNRegister(RegAddr As Integer) As String
         Dim WriteBuffer(9) As Byte
-        Dim StringLen As Integer
         Dim CharVal() As Char
         Dim ReadString As String
         Dim HexValStr As String
@@ -113,10 +112,6 @@ Partial Public Class frmMain
             End If
         Loop
 
-        StringLen = 2
-
-        ReDim CharVal(StringLen - 1)
-
         ReadString = RxString
         ' RxString holds hex pairs three characters apart, so index 6 is the third reply byte and
         ' index 9 the fourth. The reply needs at least four pairs before the terminator, or
@@ -159,11 +154,9 @@ Partial Public Class frmMain
 
     Private Function Read1Register(dev As Integer, RegAddr As Integer) As String
         Dim WriteBuffer(9) As Byte
-        Dim StringLen As Integer
         Dim CharVal() As Char
         Dim ReadString As String
         Dim HexValStr As String
-        Dim retStr As String
 
         If SerialTransmissionFlag = True Then
             Return ""
@@ -208,10 +201,6 @@ Partial Public Class frmMain
             End If
         Loop
 
-        StringLen = 2
-
-        ReDim CharVal(StringLen - 1)
-
         ReadString = RxString
         ' Returns the third reply byte as its two hex characters, not converted.
         CharVal = ReadString.ToCharArray(6, 2)
@@ -220,20 +209,17 @@ Partial Public Class frmMain
         SerialTransmissionFlag = False
 
         Thread.Sleep(2)
-        retStr = HexValStr
 
-        Return retStr
+        Return HexValStr
 
     End Function
 
 
     Private Function Write1Register(dev As Integer, RegAddr As Integer, data As Integer) As String
         Dim WriteBuffer(9) As Byte
-        Dim StringLen As Integer
         Dim CharVal() As Char
         Dim ReadString As String
         Dim HexValStr As String
-        Dim retStr As String
 
         If SerialTransmissionFlag = True Then
             Return ""
@@ -281,10 +267,6 @@ Partial Public Class frmMain
             End If
         Loop
 
-        StringLen = 2
-
-        ReDim CharVal(StringLen - 1)
-
         ReadString = RxString
         ' A write answers with the fourth reply byte, unlike a read, which answers with the third.
         CharVal = ReadString.ToCharArray(9, 2)
@@ -292,9 +274,7 @@ Partial Public Class frmMain
 
         SerialTransmissionFlag = False
 
-        retStr = HexValStr
-
-        Return retStr
+        Return HexValStr
 
     End Function
 
