@@ -326,11 +326,11 @@ Partial Public Class frmMain
             If LoadHexFile(OpenFileDialog1.FileName) = False Then Exit Sub
         End With
 
-        ' The port must be open before the bootloader handshake. btnConnect also opens it if
-        ' needed.
+        ' The port must be open before the bootloader handshake. ConnectToBootLoader also opens it
+        ' if needed.
         If SerialPort1.IsOpen = False Then SerialPort1.Open()
 
-        connected = btnConnect()
+        connected = ConnectToBootLoader()
         Application.DoEvents()
 
         If connected = False Then
@@ -350,7 +350,7 @@ Partial Public Class frmMain
     ''' attempts, for a worst case near 20 × (60 + 20 × 60) ms, about 25 s. On failure the port is
     ''' closed before returning False.
     ''' </summary>
-    Private Function btnConnect() As Boolean
+    Private Function ConnectToBootLoader() As Boolean
         Dim i As Integer
         Dim mRx(1) As Byte
         Dim mTx(1) As Byte
@@ -408,7 +408,7 @@ Partial Public Class frmMain
             returnVal = True
         End If
 
-        btnConnect = returnVal
+        ConnectToBootLoader = returnVal
 
     End Function
 
@@ -620,18 +620,18 @@ errEnd:
             End If
         End While
 
-        Dim tmpMac(1) As Char
-        Dim tmpCmd(1) As Char
+        Dim stringarray(1) As Char
+        Dim stringarray2(1) As Char
         ' With each byte written as two hex digits and a space (as the "0A 0D" terminator shows),
         ' offsets 6 and 9 are the third and fourth bytes. Example: "01" and "2C" give 256 + 44 =
         ' 300.
-        tmpMac = RxString.ToCharArray(6, 2)
-        tmpCmd = RxString.ToCharArray(9, 2)
+        stringarray = RxString.ToCharArray(6, 2)
+        stringarray2 = RxString.ToCharArray(9, 2)
 
-        Dim tmpstring1 As String = New String(tmpMac)
-        Dim tmpstring2 As String = New String(tmpCmd)
+        Dim resultstr As String = New String(stringarray)
+        Dim resultstr2 As String = New String(stringarray2)
 
-        A2Ddata.Text = Hex2Dec(tmpstring2) + (Hex2Dec(tmpstring1) * 256)
+        A2Ddata.Text = Hex2Dec(resultstr2) + (Hex2Dec(resultstr) * 256)
         SerialTransmissionFlag = False
 
     End Sub
@@ -677,8 +677,8 @@ errEnd:
 
         Dim i As Int32
         Dim mTx(9) As Byte
-        Dim tmpMac(1) As Char
-        Dim tmpCmd As String
+        Dim stringarray(1) As Char
+        Dim resultstr As String
 
         i = Val(txtSystemGamma.Text) * 100
 
@@ -710,8 +710,8 @@ errEnd:
             End If
         End While
 
-        tmpMac = RxString.ToCharArray(6, 2)
-        tmpCmd = New String(tmpMac)
+        stringarray = RxString.ToCharArray(6, 2)
+        resultstr = New String(stringarray)
 
         EnableBtns()
         SerialTransmissionFlag = False
@@ -732,8 +732,8 @@ errEnd:
 
         Dim i As Int32
         Dim mTx(9) As Byte
-        Dim tmpMac(1) As Char
-        Dim tmpCmd As String
+        Dim stringarray(1) As Char
+        Dim resultstr As String
 
         i = Val(txtSystemGamma.Text) * 100
 
@@ -761,8 +761,8 @@ errEnd:
             End If
         End While
 
-        tmpMac = RxString.ToCharArray(6, 2)
-        tmpCmd = New String(tmpMac)
+        stringarray = RxString.ToCharArray(6, 2)
+        resultstr = New String(stringarray)
         EnableBtns()
         SerialTransmissionFlag = False
 
@@ -782,8 +782,8 @@ errEnd:
 
         Dim i As Int32
         Dim mTx(9) As Byte
-        Dim tmpMac(1) As Char
-        Dim tmpCmd As String
+        Dim stringarray(1) As Char
+        Dim resultstr As String
 
         i = Val(txtSystemGamma.Text) * 100
 
@@ -811,8 +811,8 @@ errEnd:
             End If
         End While
 
-        tmpMac = RxString.ToCharArray(6, 2)
-        tmpCmd = New String(tmpMac)
+        stringarray = RxString.ToCharArray(6, 2)
+        resultstr = New String(stringarray)
         EnableBtns()
         SerialTransmissionFlag = False
 
@@ -832,8 +832,8 @@ errEnd:
 
         Dim i As Int32
         Dim mTx(9) As Byte
-        Dim tmpMac(1) As Char
-        Dim tmpCmd As String
+        Dim stringarray(1) As Char
+        Dim resultstr As String
 
         i = Val(txtSystemGamma.Text) * 100
 
@@ -861,8 +861,8 @@ errEnd:
             End If
         End While
 
-        tmpMac = RxString.ToCharArray(6, 2)
-        tmpCmd = New String(tmpMac)
+        stringarray = RxString.ToCharArray(6, 2)
+        resultstr = New String(stringarray)
         EnableBtns()
         SerialTransmissionFlag = False
 
@@ -884,8 +884,8 @@ errEnd:
         End If
 
         Dim mTx(9) As Byte
-        Dim tmpMac(1) As Char
-        Dim tmpCmd As String
+        Dim stringarray(1) As Char
+        Dim resultstr As String
 
         mTx(0) = &H43
         mTx(1) = &H48
@@ -909,10 +909,10 @@ errEnd:
             End If
         End While
 
-        tmpMac = RxString.ToCharArray(6, 2)
-        tmpCmd = New String(tmpMac)
+        stringarray = RxString.ToCharArray(6, 2)
+        resultstr = New String(stringarray)
         SerialTransmissionFlag = False
-        Return (tmpCmd)
+        Return (resultstr)
 
     End Function
 
@@ -925,8 +925,8 @@ errEnd:
         ExpectedByteCount = 7
 
         Dim mTx(9) As Byte
-        Dim tmpMac(1) As Char
-        Dim tmpCmd As String
+        Dim stringarray(1) As Char
+        Dim resultstr As String
 
         If (SerialPort1.IsOpen = False) Then
             SerialPort1.Open()
@@ -955,10 +955,10 @@ errEnd:
         End While
         EnableBtns()
 
-        tmpMac = RxString.ToCharArray(6, 2)
-        tmpCmd = New String(tmpMac)
+        stringarray = RxString.ToCharArray(6, 2)
+        resultstr = New String(stringarray)
         SerialTransmissionFlag = False
-        Return (tmpCmd)
+        Return (resultstr)
 
     End Function
 

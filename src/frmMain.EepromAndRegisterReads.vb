@@ -902,18 +902,18 @@ Partial Public Class frmMain
             SerialPort1.Open()
         End If
 
-        Dim tmp1 As Integer
+        Dim gamma As Integer
         ' The value is scaled by 100 to fit in one frame byte, so 2.2 is sent as 220.
-        tmp1 = Val(txtSystemGamma.Text) * 100
+        gamma = Val(txtSystemGamma.Text) * 100
 
         ' The value is clamped to 25-250 (0.25-2.5), and the box is rewritten to match.
         ' Non-numeric text gives Val = 0, which is clamped to 25.
-        If tmp1 > 250 Then
-            tmp1 = 250
+        If gamma > 250 Then
+            gamma = 250
             txtSystemGamma.Text = "2.5"
 
-        ElseIf tmp1 < 25 Then
-            tmp1 = 25
+        ElseIf gamma < 25 Then
+            gamma = 25
             txtSystemGamma.Text = "0.25"
 
         End If
@@ -923,7 +923,7 @@ Partial Public Class frmMain
         addr(1) = AscW("n")
         addr(2) = AscW("0")
         addr(3) = 0
-        addr(4) = tmp1
+        addr(4) = gamma
         addr(5) = 0
         addr(6) = 0
         addr(7) = 10
@@ -957,10 +957,10 @@ Partial Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Unlike WriteSystemGamma, this does not clamp. tmp1 must be 0-255, or the Byte assignment
+    ''' Unlike WriteSystemGamma, this does not clamp. gamma must be 0-255, or the Byte assignment
     ''' throws.
     ''' </summary>
-    Private Sub WriteFixedSystemGamma(ByVal tmp1 As Integer)
+    Private Sub WriteFixedSystemGamma(ByVal gamma As Integer)
 
         If SerialTransmissionFlag = True Then Exit Sub
 
@@ -979,7 +979,7 @@ Partial Public Class frmMain
         addr(1) = AscW("n")
         addr(2) = AscW("0")
         addr(3) = 0
-        addr(4) = tmp1
+        addr(4) = gamma
         addr(5) = 0
         addr(6) = 0
         addr(7) = 10
@@ -1158,12 +1158,12 @@ Partial Public Class frmMain
         stringarray = RxString.ToCharArray(9, 2)
 
         Dim resultstr As String
-        Dim ReturnString As Byte
+        Dim RegisterByte As Byte
         resultstr = New String(stringarray)
 
-        ReturnString = Hex2Dec(resultstr)
+        RegisterByte = Hex2Dec(resultstr)
         SerialTransmissionFlag = False
-        Return ReturnString
+        Return RegisterByte
 
     End Function
 
@@ -1236,9 +1236,9 @@ Partial Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' tmp1 is sent as both the address and the data byte, so it must be 0-255.
+    ''' data is sent as both the address and the data byte, so it must be 0-255.
     ''' </summary>
-    Private Sub WriteI2Cdata(ByVal tmp1 As Integer)
+    Private Sub WriteI2Cdata(ByVal data As Integer)
 
         Dim addr(9) As Byte
 
@@ -1254,8 +1254,8 @@ Partial Public Class frmMain
         addr(0) = AscW("C")
         addr(1) = AscW("W")
         addr(2) = AscW("1")
-        addr(3) = tmp1
-        addr(4) = tmp1
+        addr(3) = data
+        addr(4) = data
         addr(5) = 0
         addr(6) = 0
         addr(7) = 10
