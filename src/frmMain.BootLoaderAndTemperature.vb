@@ -171,7 +171,7 @@ Partial Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Sends the address as three bytes, high to low, followed by &amp;H40. B3 is always 0, so only
+    ''' Sends the address as three bytes, high to low, followed by PAGE_SIZE. B3 is always 0, so only
     ''' addresses below &amp;H10000 are represented. Example: &amp;H1C0 gives B2 = 1 and B1 =
     ''' &amp;HC0, so the bytes 00 01 C0 40 are sent. TmpS is only used for the message.
     ''' </summary>
@@ -205,7 +205,7 @@ Partial Public Class frmMain
             SerialPort1.Write(mTx, 0, 1)
             mTx(0) = B1
             SerialPort1.Write(mTx, 0, 1)
-            mTx(0) = &H40
+            mTx(0) = PAGE_SIZE
             SerialPort1.Write(mTx, 0, 1)
 
             Msgs.Text = "Address: " & TmpS

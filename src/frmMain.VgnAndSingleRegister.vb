@@ -8,7 +8,7 @@ Partial Public Class frmMain
 
 
     ' ===========================================================
-    ' ============= UC43 Write/Read 1 Reg =================
+    ' ============= Write/Read 1 Reg =================
 
     Delegate Sub SetTextCallback(ByVal [text] As String)
 
