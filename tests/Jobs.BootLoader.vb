@@ -27,7 +27,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job25_ProgramWritesEveryPageOfTheHexFileIntoTheBoard()
+    Public Sub Step22_ProgramWritesEveryPageOfTheHexFileIntoTheBoard()
         Dim first() As Byte = Enumerable.Range(1, 16).Select(Function(i) CByte(i * 3)).ToArray()
         ' The second record runs over into the next page, with a 00 as that page's first byte.
         Dim second() As Byte = {&HDE, &HAD, &HBE, &HEF, &H0, &H1, &H2, &H3}
@@ -55,7 +55,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job25_AHexLineNotStartingWithAColonGivesErrorLoadingAndSendsNoPage()
+    Public Sub Step22_AHexLineNotStartingWithAColonGivesErrorLoadingAndSendsNoPage()
         Dim mark As Integer = S.BoardLineCount()
         Program("not-hex", {"0400000012345678", Record(1, 0, {})})
         Assert.Equal({"Error loading hex file"}, S.TakeMessages())

@@ -22,7 +22,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job10_ReadingABlankEepromGivesTheDeviceIssueMessageAndStops()
+    Public Sub Step09_ReadingABlankEepromGivesTheDeviceIssueMessageAndStops()
         PowerCycleBoard()
         S.ChoosePort()
         Dim mark As Integer = S.BoardLineCount()
@@ -34,7 +34,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job11_WriteEepromThenReadBringsSerialLotWaferAndBoxesBack()
+    Public Sub Step10_WriteEepromThenReadBringsSerialLotWaferAndBoxesBack()
         S.ChoosePort()
         SetBoxes(Enumerable.Range(0, 119).ToDictionary(Function(i) i, Function(i) ((i * 11 + 3) Mod 256).ToString("X2")))
         Dim written() As String = Texts("txtBoxArray")
@@ -62,7 +62,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job11_AShortSerialNumberIsRefusedBeforeAnyByteIsWritten()
+    Public Sub Step10_AShortSerialNumberIsRefusedBeforeAnyByteIsWritten()
         S.ChoosePort()
         Dim mark As Integer = S.BoardLineCount()
         S.Ui(Sub() S.Field(Of TextBox)("txtNumSerial").Text = "S01")
@@ -72,7 +72,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job11_WithTheBoardNotAnsweringWriteStopsWithTheDeviceIssueMessage()
+    Public Sub Step10_WithTheBoardNotAnsweringWriteStopsWithTheDeviceIssueMessage()
         WithTheBoardOff(Sub()
                             WriteEeprom(Enumerable.Repeat("1", 8).ToArray())
                             Assert.Equal({DeviceIssue}, S.TakeMessages())
@@ -80,7 +80,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job20_ReadVgnShowsTheValuesTheEepromWriteStored()
+    Public Sub Step17_ReadVgnShowsTheValuesTheEepromWriteStored()
         S.ChoosePort()
         Dim vgn() As String = {"1023", "900", "811", "700", "600", "513", "256", "5"}
         WriteEeprom(vgn)
@@ -93,7 +93,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job22_ReadA2DShowsTheCountOfTheBoardsSensor()
+    Public Sub Step19_ReadA2DShowsTheCountOfTheBoardsSensor()
         S.ChoosePort()
         S.Click("A2DReadbtn")
         ' 25 C on a 10-bit count of -60 to 80 C.
@@ -106,7 +106,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job23_CalibratingWritesTheOffsetAndShowsTheRoomTemperature()
+    Public Sub Step20_CalibratingWritesTheOffsetAndShowsTheRoomTemperature()
         S.ChoosePort()
         S.Click("btnProdSXGA150")
         Dim mark As Integer = S.BoardLineCount()
@@ -126,7 +126,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job24_ReadShowsTheTemperatureOfRegister12h()
+    Public Sub Step21_ReadShowsTheTemperatureOfRegister12h()
         PowerCycleBoard()
         S.ChoosePort()
         S.Click("cmdReadBtn")

@@ -12,7 +12,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job13_FpgaWriteThenReadRoundTripsBoxes0To6()
+    Public Sub Step12_FpgaWriteThenReadRoundTripsBoxes0To6()
         S.ChoosePort()
         Dim values() As String = {"12", "34", "56", "78", "9A", "BC", "DE"}
         SetColumn("txtBoxFPGAArray", values)
@@ -23,7 +23,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job13_FpgaWriteAndReadWithTheBoardNotAnsweringGiveUpAndEnableTheButtons()
+    Public Sub Step12_FpgaWriteAndReadWithTheBoardNotAnsweringGiveUpAndEnableTheButtons()
         WithTheBoardOff(Sub()
                             S.Click("btnFPGAWrite", 30)
                             S.Click("btnFPGARead", 30)
@@ -33,7 +33,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job15_WriteThenReadBringsEachColourTableBackApartFromTheOthers()
+    Public Sub Step13_WriteThenReadBringsEachColourTableBackApartFromTheOthers()
         S.ChoosePort()
         Dim red() As String = {"1000", "15", "256", "300", "511", "600", "700", "1023"}
         Dim green() As String = {"1", "2", "3", "4", "5", "6", "7", "8"}
@@ -58,7 +58,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job17_UpdateLutHasTheBoardApplyItsTablesAndEnablesTheButtons()
+    Public Sub Step14_UpdateLutHasTheBoardApplyItsTablesAndEnablesTheButtons()
         S.ChoosePort()
         Dim mark As Integer = S.BoardLineCount()
         S.Click("btnUpdateLUT")
@@ -67,7 +67,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job18_SetSendsTheSystemGammaClampedTo025Through25ThenUpdatesTheLut()
+    Public Sub Step15_SetSendsTheSystemGammaClampedTo025Through25ThenUpdatesTheLut()
         S.ChoosePort()
         For Each entry As String() In {New String() {"3.0", "FA", "2.5"}, New String() {"0.1", "19", "0.25"}, New String() {"1.8", "B4", "1.8"}}
             S.Ui(Sub() S.Field(Of TextBox)("txtSystemGamma").Text = entry(0))
@@ -82,7 +82,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job19_DefaultsPutsTheLutDefaultsBackInAllThreeColumns()
+    Public Sub Step16_DefaultsPutsTheLutDefaultsBackInAllThreeColumns()
         S.ChoosePort()
         For Each column As String In GammaColumns
             SetColumn(column, Enumerable.Repeat("7", 8).ToArray())
@@ -92,7 +92,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job21_TestI2CLogsEachRegisterOfTheChipAndNonePast76h()
+    Public Sub Step18_TestI2CLogsEachRegisterOfTheChipAndNonePast76h()
         PowerCycleBoard()
         S.ChoosePort()
         S.Ui(Sub() S.Field(Of TextBox)("txtSoftMesg").Text = "")

@@ -36,7 +36,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job01_StartShowsTheThreeTabsWithThe2Kx2KDefaults()
+    Public Sub Step01_StartShowsTheThreeTabsWithThe2Kx2KDefaults()
         Assert.Equal({"Please select a Comm Port."}, S.StartMessages)
         Assert.Equal({"OLED Registers", "Gamma", "Boot Loader"}, S.Ui(Function() S.Field(Of TabControl)("tabRegisters").TabPages.Cast(Of TabPage)().Select(Function(p) p.Text.Trim()).ToArray()))
         Dim boxes() As String = Texts("txtBoxArray")
@@ -48,7 +48,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job02_ChoosingThePortOpensItAt9600AndEnablesTheButtons()
+    Public Sub Step02_ChoosingThePortOpensItAt9600AndEnablesTheButtons()
         S.ChoosePort()
         Assert.Equal(Station.Port, S.Text("txtCurrentComPort"))
         Assert.Equal("9600", S.Text("txtCurrentBaudRate"))
@@ -57,7 +57,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job03_ProductPutsThe2Kx2KDefaultsBackOverEditedBoxes()
+    Public Sub Step03_ProductPutsThe2Kx2KDefaultsBackOverEditedBoxes()
         S.ChoosePort()
         SetBoxes(New Dictionary(Of Integer, String) From {{1, "7F"}, {&HE, "11"}})
         S.Click("btnProdSXGA150")
@@ -68,7 +68,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job04_WriteThenReadRoundTripsEditedBoxesThroughTheBoard()
+    Public Sub Step04_WriteThenReadRoundTripsEditedBoxesThroughTheBoard()
         S.ChoosePort()
         Dim written As New Dictionary(Of Integer, String)
         For i As Integer = 0 To 118
@@ -91,7 +91,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job04_ReadWithTheBoardNotAnsweringGivesFFAndTheDeviceIssueMessage()
+    Public Sub Step04_ReadWithTheBoardNotAnsweringGivesFFAndTheDeviceIssueMessage()
         WithTheBoardOff(Sub()
                             S.Click("btnReadRegisters")
                             Assert.Equal({"FF", "FF", "FF"}, Texts("txtBoxArray").Take(3).ToArray())
@@ -114,7 +114,7 @@ Partial Public Class Jobs
     Private Shared ReadOnly DefaultsFile As String = Path.Combine(Application.StartupPath, "2Kx2K.txt")
 
     <Fact>
-    Public Sub Job06_LoadDefaultsWithNoFileShowsAMessageAndPutsTheBuiltInDefaultsBack()
+    Public Sub Step05_LoadDefaultsWithNoFileShowsAMessageAndPutsTheBuiltInDefaultsBack()
         S.ChoosePort()
         File.Delete(DefaultsFile)
         SetBoxes(New Dictionary(Of Integer, String) From {{1, "AB"}, {&H20, "CD"}})
@@ -125,7 +125,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job07_StoreDefaultsWritesTheBoxesOnlyAfterYesAndLoadDefaultsReadsThemBack()
+    Public Sub Step06_StoreDefaultsWritesTheBoxesOnlyAfterYesAndLoadDefaultsReadsThemBack()
         S.ChoosePort()
         File.Delete(DefaultsFile)
         SetBoxes(New Dictionary(Of Integer, String) From {{5, "5A"}, {&H70, "3C"}})
@@ -150,7 +150,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job08_ReadBRTMovesTheBarsToRegisters0Eh0Fh()
+    Public Sub Step07_ReadBRTMovesTheBarsToRegisters0Eh0Fh()
         S.ChoosePort()
         SetBoxes(New Dictionary(Of Integer, String) From {{&HE, "5A"}, {&HF, "21"}})
         S.Click("btnWriteRegisters")
@@ -162,7 +162,7 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job09_ABrightnessBarStepWritesItsRegisterAndShowsTheReadBack()
+    Public Sub Step08_ABrightnessBarStepWritesItsRegisterAndShowsTheReadBack()
         S.ChoosePort()
         Dim mark As Integer = S.BoardLineCount()
         Dim bar As Integer = S.Ui(Function()
@@ -177,14 +177,14 @@ Partial Public Class Jobs
     End Sub
 
     <Fact>
-    Public Sub Job12_FirmwareVersionShowsTheBoardsVersionInTenths()
+    Public Sub Step11_FirmwareVersionShowsTheBoardsVersionInTenths()
         S.ChoosePort()
         S.Click("ReadFW")
         Assert.Equal("2.1", S.Text("txtFWversion"))
     End Sub
 
     <Fact>
-    Public Sub Job26_ClosingTheWindowEndsTheProgram()
+    Public Sub Step23_ClosingTheWindowEndsTheProgram()
         Dim before As List(Of String) = Windows(".*")
         Dim start As New ProcessStartInfo("mono", """" & Path.Combine(Station.Folder, "Host.exe") & """ """ & Path.Combine(Station.Folder, "NEW2KRGBSW.exe") & """")
         start.UseShellExecute = False

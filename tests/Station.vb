@@ -194,12 +194,13 @@ Public Class Station
                                                                          Dim buttons As List(Of Button) = window.Controls.OfType(Of Button)().Where(Function(b) b.Visible).ToList()
                                                                          If buttons.Count = 0 Then Return False
                                                                          Dim pick As Button = If(buttons.FirstOrDefault(Function(b) b.Text.Replace("&", "") = choice), buttons.First())
+                                                                         ' Noted before the click, which lets the program, and so the test, go on.
+                                                                         SyncLock Messages
+                                                                             Messages.Add(CStr(window.GetType().GetField("msgbox_text", Members).GetValue(window)))
+                                                                         End SyncLock
                                                                          pick.PerformClick()
                                                                          Return True
                                                                      End Function))) Then Continue For
-                    SyncLock Messages
-                        Messages.Add(CStr(window.GetType().GetField("msgbox_text", Members).GetValue(window)))
-                    End SyncLock
                     answered.Add(window)
                 ElseIf FileToOpen IsNot Nothing Then
                     ' The Open dialog: the file name typed, then Open, once the dialog has filled its
